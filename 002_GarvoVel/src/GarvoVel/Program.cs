@@ -1,0 +1,18 @@
+namespace GarvoVel
+{
+    internal static class Program
+    {
+        /// <summary>
+        ///  The main entry point for the application.
+        /// </summary>
+        [STAThread]
+        static void Main()
+        {
+            // To customize application configuration such as set high DPI settings or default font,
+            // see https://aka.ms/applicationconfiguration.
+            ApplicationConfiguration.Initialize();
+            // The message loop runs until the Terminal window closes, which ends the application.
+            Application.Run(new Terminal());
+        }
+    }
+}
