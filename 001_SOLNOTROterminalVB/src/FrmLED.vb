@@ -1,0 +1,2 @@
+Public Class FrmLED
+End Class

@@ -1,0 +1,2 @@
+Public Class FrmScan
+End Class
