@@ -1,0 +1,87 @@
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Windows.Forms;
+using GarvoVel;
+using Xunit;
+
+namespace GarvoVel.Tests;
+
+public class TerminalTests
+{
+    /// <summary>
+    /// Pumps this thread's messages (the receive thread posts onto it) until cond holds.
+    /// </summary>
+    static void WaitFor(Func<bool> cond, int seconds)
+    {
+        var limit = DateTime.Now.AddSeconds(seconds);
+        while (!cond())
+        {
+            if (DateTime.Now > limit)
+            {
+                throw new TimeoutException();
+            }
+            Application.DoEvents();
+            Thread.Sleep(10);
+        }
+    }
+
+    static T Find<T>(Form form, string name) where T : Control => (T)form.Controls.Find(name, true)[0];
+
+    [Fact]
+    public void TcpTerminalSendsReceivesClearsAndDisconnects()
+    {
+        var listener = new TcpListener(IPAddress.Parse("127.0.0.21"), 5074);
+        listener.Start();
+        try
+        {
+            var form = new Terminal { connectType = 0, IPAdrs = "127.0.0.21" };
+            form.Show();
+            using var peer = listener.AcceptTcpClient();
+            var stream = peer.GetStream();
+            stream.ReadTimeout = 5000;
+            var hello = Encoding.ASCII.GetBytes("CMD\r\n");
+            stream.Write(hello, 0, hello.Length);
+            var recvData = Find<TextBox>(form, "TxtRecvData");
+            WaitFor(() => recvData.Text == "CMD\r\n", 10);
+
+            Find<TextBox>(form, "TxtSendData").Text = "get wlan";
+            Find<Button>(form, "BtnSend").PerformClick();
+            var buf = new byte[64];
+            int len = 0;
+            while (len < 8)
+            {
+                len += stream.Read(buf, len, buf.Length - len);
+            }
+            Assert.Equal("get wlan", Encoding.ASCII.GetString(buf, 0, len));
+
+            Find<Button>(form, "BtnRecvClear").PerformClick();
+            Assert.Equal("", recvData.Text);
+
+            // The click joins the receive thread, so it returns only once that thread has ended.
+            Find<Button>(form, "BtnDisconnect").PerformClick();
+            Assert.True(form.IsDisposed);
+            Assert.Equal(0, stream.Read(buf, 0, buf.Length));
+        }
+        finally
+        {
+            listener.Stop();
+        }
+    }
+
+    [Fact]
+    public void WriteCommandReportsWhetherTheBufferWasWritten()
+    {
+        var stream = new MemoryStream();
+        Assert.False(Terminal.writeCommand(stream, null!));
+        Assert.False(Terminal.writeCommand(null!, new byte[] { 1 }));
+        Assert.Equal(0, stream.Length);
+
+        var readOnly = new MemoryStream(new byte[4], false);
+        Assert.False(Terminal.writeCommand(readOnly, new byte[] { 1, 2 }));
+        Assert.Equal(new byte[4], readOnly.ToArray());
+
+        Assert.True(Terminal.writeCommand(stream, new byte[] { 1, 2, 3 }));
+        Assert.Equal(new byte[] { 1, 2, 3 }, stream.ToArray());
+    }
+}
