@@ -145,10 +145,7 @@ Public Class SOLNOTROTests
                 Find(Of TextBox)(form, "TxtSendData").Text = "get wlan"
                 Find(Of Button)(form, "BtnSend").PerformClick()
                 Dim buf(63) As Byte
-                Dim len As Integer = 0
-                Do While len < 8
-                    len += stream.Read(buf, len, buf.Length - len)
-                Loop
+                Dim len As Integer = stream.Read(buf, 0, buf.Length)
                 Assert.Equal("get wlan", Encoding.ASCII.GetString(buf, 0, len))
 
                 Find(Of Button)(form, "BtnRecvClear").PerformClick()
@@ -161,5 +158,33 @@ Public Class SOLNOTROTests
         Finally
             listener.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ComTerminalWritesAndDisconnects()
+        ' A pty made by socat stands in for the COM port; what arrives at its other end goes to a file.
+        Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(dir)
+        Dim port As String = IO.Path.Combine(dir, "com")
+        Dim line As String = IO.Path.Combine(dir, "line")
+        Dim start As New ProcessStartInfo("socat", "-u pty,raw,echo=0,wait-slave,link=" & port & " CREATE:" & line)
+        start.UseShellExecute = False
+        Using socat As Process = Process.Start(start)
+            WaitFor(Function() IO.File.Exists(port), 10)
+            Dim form As New Terminal()
+            form.connectType = 1
+            form.PortName = port
+            form.Show()
+
+            Find(Of TextBox)(form, "TxtSendData").Text = "set sys led 0x2"
+            Find(Of Button)(form, "BtnSend").PerformClick()
+            WaitFor(Function() IO.File.Exists(line) AndAlso IO.File.ReadAllText(line) = "set sys led 0x2", 10)
+
+            ' socat ends when the port's side of the line is closed.
+            Find(Of Button)(form, "BtnDisConnect").PerformClick()
+            Assert.True(form.IsDisposed)
+            WaitFor(Function() socat.HasExited, 10)
+        End Using
+        IO.Directory.Delete(dir, True)
     End Sub
 End Class

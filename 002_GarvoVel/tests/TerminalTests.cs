@@ -48,11 +48,7 @@ public class TerminalTests
             Find<TextBox>(form, "TxtSendData").Text = "get wlan";
             Find<Button>(form, "BtnSend").PerformClick();
             var buf = new byte[64];
-            int len = 0;
-            while (len < 8)
-            {
-                len += stream.Read(buf, len, buf.Length - len);
-            }
+            int len = stream.Read(buf, 0, buf.Length);
             Assert.Equal("get wlan", Encoding.ASCII.GetString(buf, 0, len));
 
             Find<Button>(form, "BtnRecvClear").PerformClick();
@@ -67,6 +63,33 @@ public class TerminalTests
         {
             listener.Stop();
         }
+    }
+
+    [Fact]
+    public void ComTerminalWritesAndDisconnects()
+    {
+        // A pty made by socat stands in for the COM port; what arrives at its other end goes to a file.
+        var dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+        Directory.CreateDirectory(dir);
+        var port = Path.Combine(dir, "com");
+        var line = Path.Combine(dir, "line");
+        var start = new System.Diagnostics.ProcessStartInfo("socat", $"-u pty,raw,echo=0,wait-slave,link={port} CREATE:{line}") { UseShellExecute = false };
+        using (var socat = System.Diagnostics.Process.Start(start))
+        {
+            WaitFor(() => File.Exists(port), 10);
+            var form = new Terminal { connectType = 1, PortName = port };
+            form.Show();
+
+            Find<TextBox>(form, "TxtSendData").Text = "show net";
+            Find<Button>(form, "BtnSend").PerformClick();
+            WaitFor(() => File.Exists(line) && File.ReadAllText(line) == "show net", 10);
+
+            // socat ends when the port's side of the line is closed.
+            Find<Button>(form, "BtnDisconnect").PerformClick();
+            Assert.True(form.IsDisposed);
+            WaitFor(() => socat.HasExited, 10);
+        }
+        Directory.Delete(dir, true);
     }
 
     [Fact]
