@@ -201,20 +201,20 @@ Public Class SOLNOTRO
         Dim ipPU As IPAddress
         Dim portPU As Integer
 
-        ' LEDProc runs on a pool thread, so the selection is read through Invoke on the UI thread.
-        strPU = CStr(LstDevice.Invoke(GetLst))
-        ipPU = IPAddress.Parse(strPU)
-        portPU = 5074
-        tcpClient = New TcpClient(ipPU.ToString, portPU)
-        stream = tcpClient.GetStream()
-        stream.ReadTimeout = 1000
-        stream.WriteTimeout = 1000
-
-        ' The message dialog gets its own thread, so ShowDialog's message loop does not block the
-        ' command sequence.
-        LedThread = New Thread(AddressOf LEDMsgProc) '新しいスレッドを作成します
-        LedThread.Start() 'スレッドを開始します
         Try
+            ' LEDProc runs on a pool thread, so the selection is read through Invoke on the UI thread.
+            strPU = CStr(LstDevice.Invoke(GetLst))
+            ipPU = IPAddress.Parse(strPU)
+            portPU = 5074
+            tcpClient = New TcpClient(ipPU.ToString, portPU)
+            stream = tcpClient.GetStream()
+            stream.ReadTimeout = 1000
+            stream.WriteTimeout = 1000
+
+            ' The message dialog gets its own thread, so ShowDialog's message loop does not block the
+            ' command sequence.
+            LedThread = New Thread(AddressOf LEDMsgProc) '新しいスレッドを作成します
+            LedThread.Start() 'スレッドを開始します
             sendBytes = New Byte(5) {&H24, &H24, &H24, &H0D, &H0A, &H00} '$$$<CR><LF>
             Call writeReadCommand(stream, sendBytes) 'コマンド送信
             ' This runs three passes of two commands with 1 s pauses, about 6 s plus any read
@@ -243,7 +243,8 @@ Public Class SOLNOTRO
             BtnTCPIP.Invoke(EnableBtn, BtnTCPIP, True)
             BtnComPort.Invoke(EnableBtn, BtnComPort, True)
             BtnExit.Invoke(EnableBtn, BtnExit, True)
-            FrmLEDMsg.Close()
+            ' A refused connection fails before the message dialog is shown.
+            FrmLEDMsg?.Close()
         End Try
     End Sub
 
@@ -331,7 +332,7 @@ Public Class SOLNOTRO
     Private Sub BtnComPort_Click(sender As Object, e As EventArgs) Handles BtnComPort.Click
         Dim form As New Terminal()
         Me.Visible = False
-        form.PortName = CmbComPort.GetItemText(CmbComPort.SelectedItem)
+        form.PortName = CmbComPort.Text
         form.connectType = 1
         form.ShowDialog(Me)
         form.Dispose()
@@ -379,13 +380,14 @@ Public Class SOLNOTRO
 
         'Listをクリアします
         LstDevice.Invoke(ClearLst)
+        foundList.Clear()
         WaitHandle.Reset()
         ' udpReceive fills foundList on its own task, and the scan task blocks here until that
         ' finishes.
         Task.Run(Sub() udpReceive(True))
         WaitHandle.WaitOne()
-        ' foundList is never cleared, so devices from earlier scans are listed again. With no
-        ' entries, this loop sleeps 10 times at 1 s each.
+        ' foundList holds only this scan's devices. With no entries, this loop sleeps 10 times at
+        ' 1 s each.
         For cnt As Integer = 0 To 9
             ' Id restarts at 0 for each pass. It matches the item index only because the list was
             ' cleared and items are added in order.
@@ -467,7 +469,7 @@ Public Class SOLNOTRO
                     If k < j Then
                         k = j
                     End If
-                    ReDim temp_version(k - j)
+                    ReDim temp_version(k - j - 1)
                     For i = j To k - 1
                         temp_version(i - j) = rcvBytes(i)
                     Next

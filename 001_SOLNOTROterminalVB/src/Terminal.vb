@@ -27,7 +27,7 @@ Public Class Terminal
     Delegate Sub SetTxtDataDelegate(ByVal str1 As String)
     Dim SetTxt As SetTxtDataDelegate = New SetTxtDataDelegate(AddressOf SetTxtData)
     Private Sub SetTxtData(ByVal str1 As String)
-        TxtRecvData.Text = str1
+        TxtRecvData.AppendText(str1)
     End Sub
 #End Region
     Private Sub Terminal_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -39,7 +39,13 @@ Public Class Terminal
             ' Fixed here, so any value set on the port field beforehand is ignored.
             port = 5074                                    '' port番号
             '' 接続
-            client = New TcpClient(ip.ToString, port)      '' TCPソケット
+            Try
+                client = New TcpClient(ip.ToString, port)  '' TCPソケット
+            Catch ex As SocketException
+                ' The device is offline or refused the connection, so the terminal closes at once.
+                Close()
+                Return
+            End Try
             mStream = client.GetStream                     '' NetworkStream 
             ' The 10 ms read timeout is what ends each batch in readResponse: a pause in incoming
             ' data makes Read throw IOException, and the catch returns the bytes gathered so far.
@@ -58,21 +64,27 @@ Public Class Terminal
             ''[WiFi]
             ''----------------------------------------------------------
             serial = New System.IO.Ports.SerialPort
-            '' 通信パラメーター設定
-            serial.PortName = PortName                    '' COM名
-            serial.BaudRate = 9600                        '' ボーレート
-            serial.DataBits = 8                           '' データビット
-            serial.Parity = Parity.None                   '' パリティビット
-            serial.StopBits = StopBits.One                '' ストップビット
-            serial.Handshake = Handshake.None             '' フロー制御
-            serial.ReadTimeout = 5000                     '' ミリ秒での受信データタイムアウト値
-            serial.WriteTimeout = 5000                    '' ミリ秒での送信データタイムアウト値
-            serial.RtsEnable = True                       '' RTS
-            '' 受信イベント
-            AddHandler serial.DataReceived, AddressOf DataReceivedHandler
+            Try
+                '' 通信パラメーター設定
+                serial.PortName = PortName                    '' COM名
+                serial.BaudRate = 9600                        '' ボーレート
+                serial.DataBits = 8                           '' データビット
+                serial.Parity = Parity.None                   '' パリティビット
+                serial.StopBits = StopBits.One                '' ストップビット
+                serial.Handshake = Handshake.None             '' フロー制御
+                serial.ReadTimeout = 5000                     '' ミリ秒での受信データタイムアウト値
+                serial.WriteTimeout = 5000                    '' ミリ秒での送信データタイムアウト値
+                serial.RtsEnable = True                       '' RTS
+                '' 受信イベント
+                AddHandler serial.DataReceived, AddressOf DataReceivedHandler
 
-            '' 接続
-            serial.Open()
+                '' 接続
+                serial.Open()
+            Catch ex As Exception
+                ' No port is chosen, or the port cannot be opened, so the terminal closes at once.
+                Close()
+                Return
+            End Try
             ' Drops anything left in the driver buffers before the handler reads.
             serial.DiscardInBuffer()
             serial.DiscardOutBuffer()
@@ -109,6 +121,14 @@ Public Class Terminal
         End If
         ' Closing the form ends the session; nothing reconnects.
         Close()
+    End Sub
+
+    Private Sub Terminal_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        ' Closing by the title bar ends the session as 切断 does.
+        fReceive = False
+        mStream?.Dispose()
+        client?.Dispose()
+        serial?.Close()
     End Sub
     ''----------------------------------------------------------
     ''ethernet
@@ -181,8 +201,8 @@ Public Class Terminal
                     Dim readBuf As Byte() = readResponse(mStream)
                     If readBuf.Length > 0 Then
                         ' Invoke runs SetTxt on the UI thread, since this loop runs on a
-                        ' thread-pool thread. The box gets its old text with the new bytes added.
-                        TxtRecvData.Invoke(SetTxt, TxtRecvData.Text & Encoding.ASCII.GetString(readBuf))
+                        ' thread-pool thread. The new bytes are added to the box's text there.
+                        TxtRecvData.Invoke(SetTxt, Encoding.ASCII.GetString(readBuf))
                     End If
                 Catch ex As Exception
 
@@ -200,12 +220,12 @@ Public Class Terminal
 
         ' Byte(1024) gives 1025 elements.
         Dim byte_rcv_all As Byte() = New Byte(1024) {}
-        Dim byte_len As Byte = 0                                 ' 受信サイズ
-        Dim byte_idx As Byte = 0
+        Dim byte_len As Integer = 0                              ' 受信サイズ
+        Dim byte_idx As Integer = 0
 
         If (Me.connectType = 1) Then
             While (Me.fReceive)
-                byte_len = Me.serial.BytesToRead
+                byte_len = Math.Min(Me.serial.BytesToRead, byte_rcv_all.Length - byte_idx)
                 Me.serial.Read(byte_rcv_all, byte_idx, byte_len)
                 byte_idx += byte_len
                 ' The pause lets more bytes arrive; the loop ends on the first pass that found
@@ -216,7 +236,7 @@ Public Class Terminal
                 End If
             End While
             If (byte_idx > 0) Then
-                Me.TxtRecvData.Invoke(Me.SetTxt, Me.TxtRecvData.Text & Encoding.ASCII.GetString(byte_rcv_all))
+                Me.TxtRecvData.Invoke(Me.SetTxt, Encoding.ASCII.GetString(byte_rcv_all, 0, byte_idx))
             End If
         End If
     End Sub

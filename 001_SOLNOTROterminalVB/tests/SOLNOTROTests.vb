@@ -86,6 +86,13 @@ Public Class SOLNOTROTests
                 list.Items(1).Selected = True
                 WaitFor(Function() Find(Of TextBox)(form, "TxtSelectDevice").Text.TrimEnd(ChrW(0)) = "DEV-B", 5)
 
+                ' A rescan lists only the devices heard in it.
+                form.rcvClient = Nothing
+                Find(Of Button)(form, "BtnReScan").PerformClick()
+                ScanWith(form, Tuple.Create("127.0.0.12", Beacon("DEV-B", 2, "2.1")), Tuple.Create("127.0.0.12", Beacon("DEV-B", 2, "2.1")))
+                Assert.Equal(1, list.Items.Count)
+                Assert.Equal("127.0.0.12", list.Items(0).SubItems(1).Text)
+
                 Find(Of Button)(form, "BtnExit").PerformClick()
                 Assert.True(form.IsDisposed)
             End Using
@@ -119,6 +126,11 @@ Public Class SOLNOTROTests
                 Dim led As String = String.Concat(Enumerable.Repeat("set sys led 0x2" & vbCrLf & "set sys led 0x3" & vbCrLf, 3))
                 Assert.Equal("$$$" & vbCrLf & led & "exit" & vbCrLf, received.Result)
                 WaitFor(Function() ButtonsEnabled(form) AndAlso Not form.FrmLEDMsg.Visible, 10)
+
+                ' The device is gone: the refused connection gives the buttons back.
+                listener.Stop()
+                Find(Of Button)(form, "BtnLED").PerformClick()
+                WaitFor(Function() ButtonsEnabled(form), 10)
             End Using
         Finally
             listener.Stop()
@@ -154,6 +166,23 @@ Public Class SOLNOTROTests
                 Find(Of Button)(form, "BtnDisConnect").PerformClick()
                 Assert.True(form.IsDisposed)
                 Assert.Equal(0, stream.Read(buf, 0, buf.Length))
+            End Using
+
+            ' Closing by the title bar also ends the connection.
+            Dim closed As New Terminal()
+            closed.IPAdrs = "127.0.0.15"
+            closed.Show()
+            Using peer As TcpClient = listener.AcceptTcpClient()
+                peer.GetStream().ReadTimeout = 5000
+                closed.Close()
+                Assert.Equal(0, peer.GetStream().Read(New Byte(7) {}, 0, 8))
+            End Using
+            listener.Stop()
+
+            ' A refused connection closes the terminal, so the main window's ShowDialog returns.
+            Using refused As New Terminal()
+                refused.IPAdrs = "127.0.0.15"
+                Assert.Equal(DialogResult.Cancel, refused.ShowDialog())
             End Using
         Finally
             listener.Stop()

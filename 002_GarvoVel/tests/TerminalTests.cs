@@ -58,6 +58,22 @@ public class TerminalTests
             Find<Button>(form, "BtnDisconnect").PerformClick();
             Assert.True(form.IsDisposed);
             Assert.Equal(0, stream.Read(buf, 0, buf.Length));
+
+            // Closing by the title bar stops the receive thread too, or the program never ends.
+            var closed = new Terminal { connectType = 0, IPAdrs = "127.0.0.21" };
+            closed.Show();
+            using var peer2 = listener.AcceptTcpClient();
+            var receiveThread = (Thread)typeof(Terminal).GetField("ReceiveThread", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!.GetValue(closed)!;
+            closed.Close();
+            Assert.True(receiveThread.Join(5000));
+            listener.Stop();
+
+            // A refused connection leaves the window open with no stream, and 切断 still closes it.
+            var refused = new Terminal { connectType = 0, IPAdrs = "127.0.0.21" };
+            refused.Show();
+            Assert.False(refused.IsDisposed);
+            Find<Button>(refused, "BtnDisconnect").PerformClick();
+            Assert.True(refused.IsDisposed);
         }
         finally
         {

@@ -37,10 +37,10 @@ public class Terminal : System.Windows.Forms.Form
     private System.Windows.Forms.Button BtnDisconnect;
 
     /// <summary>
-    /// 指定したテキストボックスに値をセットするメソッドです。
+    /// 指定したテキストボックスに値を追加するメソッドです。
     /// </summary>
-    /// <param name="Txt">セット先のテキストボックス</param>
-    /// <param name="str1">セットする値</param>
+    /// <param name="Txt">追加先のテキストボックス</param>
+    /// <param name="str1">追加する値</param>
     void SetTxt(System.Windows.Forms.TextBox Txt, string str1)
     {
         // Both receive paths run off the UI thread, so updates are posted with BeginInvoke, which
@@ -52,7 +52,7 @@ public class Terminal : System.Windows.Forms.Form
         }
         else
         {
-            Txt.Text = str1;
+            Txt.AppendText(str1);
         }
     }
 
@@ -72,15 +72,15 @@ public class Terminal : System.Windows.Forms.Form
     /// </summary>
     void SerialPort_DataReceived(object sender, SerialDataReceivedEventArgs e)
     {
-        byte ReadLength = 0;
+        int ReadLength = 0;
         byte[] packet = new byte[1024];
         int receiveTimeoutCount = 0;
-        byte pStartPos = 0;
+        int pStartPos = 0;
 
         ReadLength = 0;
         while (fReceive)
         {
-            ReadLength = (byte)SerialPort.BytesToRead;
+            ReadLength = Math.Min(SerialPort.BytesToRead, packet.Length - pStartPos);
             SerialPort.Read(packet, pStartPos, ReadLength);
             pStartPos += ReadLength;
             // The pause lets the rest of a burst arrive before BytesToRead is checked again.
@@ -97,7 +97,7 @@ public class Terminal : System.Windows.Forms.Form
         }
         if (pStartPos > 0)
         {
-            SetTxt(TxtRecvData, TxtRecvData.Text + Encoding.ASCII.GetString(packet));
+            SetTxt(TxtRecvData, Encoding.ASCII.GetString(packet, 0, pStartPos));
         }
     }
 
@@ -127,6 +127,11 @@ public class Terminal : System.Windows.Forms.Form
             }
 
             var isConnecting = mClient.Connected;
+            // A refused connection ends the wait at once; the window stays open as above.
+            if (!isConnecting)
+            {
+                return;
+            }
 
             if (mStream == null)
             {
@@ -214,6 +219,13 @@ public class Terminal : System.Windows.Forms.Form
         this.Close();
     }
 
+    private void Terminal_FormClosed(object sender, FormClosedEventArgs e)
+    {
+        // Closing by the title bar must also stop the receive loop, or its thread keeps the
+        // program running.
+        fReceive = false;
+    }
+
     /// <summary>
     /// ストリームに対してコマンドを送信するメソッドです。
     /// </summary>
@@ -285,7 +297,7 @@ public class Terminal : System.Windows.Forms.Form
                 if (pStartPos > 0)
                 {
                     buf = stream.ToArray();
-                    SetTxt(TxtRecvData, TxtRecvData.Text + Encoding.ASCII.GetString(buf));
+                    SetTxt(TxtRecvData, Encoding.ASCII.GetString(buf));
                 }
             }
         }
@@ -396,6 +408,7 @@ public class Terminal : System.Windows.Forms.Form
         Name = "Terminal";
         Text = "Terminal";
         Load += new System.EventHandler(Terminal_Load);
+        FormClosed += new System.Windows.Forms.FormClosedEventHandler(Terminal_FormClosed);
         ResumeLayout(false);
         PerformLayout();
 
