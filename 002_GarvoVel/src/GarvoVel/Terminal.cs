@@ -25,7 +25,7 @@ public class Terminal : System.Windows.Forms.Form
     public string IPAdrs;
 
     private System.ComponentModel.IContainer? components = null;
-    delegate void SetTxtCallback(System.Windows.Forms.TextBox Txt, string str1);
+    delegate void SetTxtCallback(System.Windows.Forms.TextBox Txt, string text);
 
 
     private System.Windows.Forms.Label label1;
@@ -40,19 +40,19 @@ public class Terminal : System.Windows.Forms.Form
     /// 指定したテキストボックスに値を追加するメソッドです。
     /// </summary>
     /// <param name="Txt">追加先のテキストボックス</param>
-    /// <param name="str1">追加する値</param>
-    void SetTxt(System.Windows.Forms.TextBox Txt, string str1)
+    /// <param name="text">追加する値</param>
+    void SetTxt(System.Windows.Forms.TextBox Txt, string text)
     {
         // Both receive paths run off the UI thread, so updates are posted with BeginInvoke, which
         // returns without waiting.
         if (Txt.InvokeRequired)
         {
             SetTxtCallback d = new SetTxtCallback(SetTxt);
-            this.BeginInvoke(d, new object[] { Txt, str1 });
+            this.BeginInvoke(d, new object[] { Txt, text });
         }
         else
         {
-            Txt.AppendText(str1);
+            Txt.AppendText(text);
         }
     }
 
@@ -74,10 +74,8 @@ public class Terminal : System.Windows.Forms.Form
     {
         int ReadLength = 0;
         byte[] packet = new byte[1024];
-        int receiveTimeoutCount = 0;
         int pStartPos = 0;
 
-        ReadLength = 0;
         while (fReceive)
         {
             ReadLength = Math.Min(SerialPort.BytesToRead, packet.Length - pStartPos);
@@ -85,13 +83,8 @@ public class Terminal : System.Windows.Forms.Form
             pStartPos += ReadLength;
             // The pause lets the rest of a burst arrive before BytesToRead is checked again.
             Thread.Sleep(50);
-            if (ReadLength > 0)
+            if (ReadLength <= 0)
             {
-                receiveTimeoutCount = 0;
-            }
-            else
-            {
-                ++receiveTimeoutCount;
                 break;
             }
         }
@@ -111,13 +104,12 @@ public class Terminal : System.Windows.Forms.Form
             const int PORT_NO = 5074;
 
             IPAddress adrs = IPAddress.Parse(IPAdrs);
-            const int port = PORT_NO;
 
             mClient = new TcpClient();
             // Both socket timeouts match the 3000 ms connect wait.
             mClient.ReceiveTimeout = mClient.SendTimeout = timeout;
 
-            var result = mClient.BeginConnect(adrs, port, null, null);
+            var result = mClient.BeginConnect(adrs, PORT_NO, null, null);
 
             // If the connect wait expires, the window stays open with no stream and no receive
             // thread.
@@ -126,9 +118,8 @@ public class Terminal : System.Windows.Forms.Form
                 return;
             }
 
-            var isConnecting = mClient.Connected;
             // A refused connection ends the wait at once; the window stays open as above.
-            if (!isConnecting)
+            if (!mClient.Connected)
             {
                 return;
             }
@@ -260,13 +251,11 @@ public class Terminal : System.Windows.Forms.Form
 
         while (fReceive)
         {
-            byte[]? buf;
             using (MemoryStream stream = new MemoryStream())
             {
                 try
                 {
                     pStartPos = 0;
-                    buf = null;
 
                     if (mStream != null)
                     {
@@ -296,8 +285,7 @@ public class Terminal : System.Windows.Forms.Form
                 // the try.
                 if (pStartPos > 0)
                 {
-                    buf = stream.ToArray();
-                    SetTxt(TxtRecvData, Encoding.ASCII.GetString(buf));
+                    SetTxt(TxtRecvData, Encoding.ASCII.GetString(stream.ToArray()));
                 }
             }
         }
