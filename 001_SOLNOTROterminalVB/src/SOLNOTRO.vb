@@ -10,10 +10,10 @@ Public Class SOLNOTRO
     ''' These delegates let worker threads update controls through Control.Invoke.
     ''' </summary>
     Delegate Sub ClearLstDataDelegate()
-    Delegate Sub SetLstDataDelegate(ByVal Id As Integer, ByVal str1 As String, ByVal str2 As String, ByVal str3 As String, ByVal str4 As String)
+    Delegate Sub SetLstDataDelegate(ByVal Id As Integer, ByVal ssid As String, ByVal ipAdrs As String, ByVal mode As String, ByVal version As String)
     Delegate Function GetLstDataDelegate() As String
     Delegate Sub ClearCmbDataDelegate()
-    Delegate Sub SetCmbDataDelegate(ByVal str1 As String)
+    Delegate Sub SetCmbDataDelegate(ByVal portName As String)
     Delegate Sub EnableBtnDataDelegate(ByVal btn As System.Windows.Forms.Button, ByVal fEnable As Boolean)
     Public rcvClient As UdpClient
     Private LedThread As Thread
@@ -64,14 +64,14 @@ Public Class SOLNOTRO
     ''' <summary>
     ''' Listにデータをセットします
     ''' </summary>
-    ''' <param name="str1">SSID</param>
-    ''' <param name="str2">IPアドレス</param>
-    Private Sub SetLstData(ByVal Id As Integer, ByVal str1 As String, ByVal str2 As String, ByVal str3 As String, ByVal str4 As String)
+    ''' <param name="ssid">SSID</param>
+    ''' <param name="ipAdrs">IPアドレス</param>
+    Private Sub SetLstData(ByVal Id As Integer, ByVal ssid As String, ByVal ipAdrs As String, ByVal mode As String, ByVal version As String)
         ' Id must equal the index of the item just added, or the sub-items land on another row.
-        LstDevice.Items.Add(str1)
-        LstDevice.Items(Id).SubItems.Add(str2)
-        LstDevice.Items(Id).SubItems.Add(str3)
-        LstDevice.Items(Id).SubItems.Add(str4)
+        LstDevice.Items.Add(ssid)
+        LstDevice.Items(Id).SubItems.Add(ipAdrs)
+        LstDevice.Items(Id).SubItems.Add(mode)
+        LstDevice.Items(Id).SubItems.Add(version)
     End Sub
 
     ''' <summary>
@@ -94,9 +94,9 @@ Public Class SOLNOTRO
     ''' <summary>
     ''' COMポートのリストに追加します
     ''' </summary>
-    ''' <param name="str1">COMポート名</param>
-    Private Sub SetCmbData(ByVal str1 As String)
-        CmbComPort.Items.Add(str1)
+    ''' <param name="portName">COMポート名</param>
+    Private Sub SetCmbData(ByVal portName As String)
+        CmbComPort.Items.Add(portName)
         ' The first port is reselected after every add, so index 0 is selected whenever any port
         ' exists.
         CmbComPort.SelectedIndex = 0
@@ -197,16 +197,16 @@ Public Class SOLNOTRO
         Dim tcpClient As TcpClient
         Dim stream As NetworkStream
         Dim sendBytes() As Byte
-        Dim strPU As String
-        Dim ipPU As IPAddress
-        Dim portPU As Integer
+        Dim ipAdrs As String
+        Dim ip As IPAddress
+        Dim port As Integer
 
         Try
             ' LEDProc runs on a pool thread, so the selection is read through Invoke on the UI thread.
-            strPU = CStr(LstDevice.Invoke(GetLst))
-            ipPU = IPAddress.Parse(strPU)
-            portPU = 5074
-            tcpClient = New TcpClient(ipPU.ToString, portPU)
+            ipAdrs = CStr(LstDevice.Invoke(GetLst))
+            ip = IPAddress.Parse(ipAdrs)
+            port = 5074
+            tcpClient = New TcpClient(ip.ToString, port)
             stream = tcpClient.GetStream()
             stream.ReadTimeout = 1000
             stream.WriteTimeout = 1000

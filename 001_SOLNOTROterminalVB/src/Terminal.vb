@@ -24,10 +24,10 @@ Public Class Terminal
     Public fReceive As Boolean = True              '' 受信スレッドフラグ
     Public serial As IO.Ports.SerialPort           '' シリアル
 #Region "スレッド"
-    Delegate Sub SetTxtDataDelegate(ByVal str1 As String)
+    Delegate Sub SetTxtDataDelegate(ByVal text As String)
     Dim SetTxt As SetTxtDataDelegate = New SetTxtDataDelegate(AddressOf SetTxtData)
-    Private Sub SetTxtData(ByVal str1 As String)
-        TxtRecvData.AppendText(str1)
+    Private Sub SetTxtData(ByVal text As String)
+        TxtRecvData.AppendText(text)
     End Sub
 #End Region
     Private Sub Terminal_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -147,7 +147,7 @@ Public Class Terminal
 #End Region
 #Region "受信"
     Public Function readResponse(ByVal mInputStream As NetworkStream) As Byte()
-        Dim baos = New MemoryStream
+        Dim ms = New MemoryStream
         ' buffer(256) gives 257 bytes.
         Dim buffer(256) As Byte
         Dim byteLen As Integer = 0
@@ -161,13 +161,13 @@ Public Class Terminal
             ' Read returns 0 only when the device closes the connection; while data keeps coming,
             ' the loop keeps appending.
             While byteLen > 0
-                baos.Write(buffer, 0, byteLen)
+                ms.Write(buffer, 0, byteLen)
                 headIdx += byteLen
                 byteLen = mInputStream.Read(buffer, 0, buffer.Length)
             End While
 
             If headIdx > 0 Then
-                Return baos.ToArray
+                Return ms.ToArray
             Else
                 Return New Byte() {}
             End If
@@ -175,19 +175,19 @@ Public Class Terminal
             ' A read timeout lands here, so this is the usual way a batch of received bytes is
             ' returned.
             If headIdx > 0 Then
-                Return baos.ToArray
+                Return ms.ToArray
             Else
                 Return New Byte() {}
             End If
         Catch e As SocketException
             If headIdx > 0 Then
-                Return baos.ToArray
+                Return ms.ToArray
             Else
                 Return New Byte() {}
             End If
         Catch e As Exception
             If headIdx > 0 Then
-                Return baos.ToArray
+                Return ms.ToArray
             Else
                 Return New Byte() {}
             End If
