@@ -80,8 +80,7 @@ Public Class SOLNOTRO
     ''' <returns></returns>
     Private Function GetLstData() As String
         ' This throws if nothing is selected. Callers check SelectedIndices before invoking it.
-        Dim str As String = LstDevice.SelectedItems(0).SubItems(1).Text
-        Return str
+        Return LstDevice.SelectedItems(0).SubItems(1).Text
     End Function
 
     ''' <summary>
@@ -564,7 +563,7 @@ Public Class SOLNOTRO
         CmbComPort.Invoke(ClearCmb)
         ' SERIALCOMM lists the active serial devices. The value data, not the value names, holds
         ' the port names. If the key is missing, the combo box stays empty.
-        Dim reg As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\\DEVICEMAP\\SERIALCOMM", False)
+        Dim reg As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM", False)
 
         If reg IsNot Nothing Then
             '取得した値らの名前をすべて取得する場合

@@ -154,8 +154,6 @@ Public Class Terminal
         Dim headIdx As Integer = 0
 
         Try
-            byteLen = 0
-
             byteLen = mInputStream.Read(buffer, 0, buffer.Length)
 
             ' Read returns 0 only when the device closes the connection; while data keeps coming,
